@@ -77,8 +77,6 @@ Public Class StandInServer
                             Execute(w, Encoding.Unicode.GetString(aMessage, nSkip, aMessage.Length - nSkip), New Dictionary(Of String, Object))
                         Case &H3 ' RPC
                             Rpc(w, aMessage)
-                        Case &H6 ' attention
-                            Done(w, &H20, 0)
                     End Select
                     WriteMessage(oStream, oReply.ToArray())
                 Loop
@@ -184,8 +182,6 @@ Public Class StandInServer
                 r.ReadByte()
                 Select Case r.ReadByte()
                     Case 0 : Return DBNull.Value
-                    Case 1 : Return CLng(r.ReadByte())
-                    Case 2 : Return CLng(r.ReadInt16())
                     Case 4 : Return CLng(r.ReadInt32())
                     Case Else : Return r.ReadInt64()
                 End Select
@@ -242,7 +238,7 @@ Public Class StandInServer
             aTypes(i) = &H26
             For Each aRow As Object() In Result.Rows
                 If TypeOf aRow(i) Is Double AndAlso aTypes(i) = &H26 Then aTypes(i) = &H6D
-                If Not (IsDBNull(aRow(i)) OrElse TypeOf aRow(i) Is Double OrElse TypeOf aRow(i) Is Long OrElse TypeOf aRow(i) Is Integer OrElse TypeOf aRow(i) Is Short OrElse TypeOf aRow(i) Is Byte) Then aTypes(i) = &HE7
+                If Not (IsDBNull(aRow(i)) OrElse TypeOf aRow(i) Is Double OrElse TypeOf aRow(i) Is Long OrElse TypeOf aRow(i) Is Integer) Then aTypes(i) = &HE7
             Next
         Next
         w.Write(CByte(&H81))
@@ -281,7 +277,7 @@ Public Class StandInServer
         Next
     End Sub
 
-    ''' <summary>DONE: status (1 more results, 2 error, &amp;H10 count valid, &amp;H20 attention) and row count.</summary>
+    ''' <summary>DONE: status (1 more results, 2 error, &amp;H10 count valid) and row count.</summary>
     Private Shared Sub Done(ByVal w As BinaryWriter, ByVal Status As Integer, ByVal RowCount As Long)
         w.Write(CByte(&HFD))
         w.Write(CUShort(Status))

@@ -12,8 +12,8 @@ End Class
 
 Public Class TSqlBatch
 
-    Private Shared ReadOnly TokenPattern As New Regex("--[^\r\n]*|/\*[\s\S]*?\*/|N?'(?:[^']|'')*'|@@?\w+|[A-Za-z_#][\w$#]*|\d+(?:\.\d+)?|<>|!=|<=|>=|\S")
-    Private Shared ReadOnly StatementWords As New HashSet(Of String) From {"select", "insert", "update", "delete", "declare", "if", "else", "begin", "end", "create", "drop", "alter"}
+    Private Shared ReadOnly TokenPattern As New Regex("--[^\r\n]*|'(?:[^']|'')*'|@\w+|[A-Za-z_]\w*|\d+(?:\.\d+)?|<>|!=|<=|>=|\S")
+    Private Shared ReadOnly StatementWords As New HashSet(Of String) From {"select", "insert", "update", "declare", "if", "else", "begin", "end", "create"}
 
     Private ReadOnly Database As SqliteConnection
     Private ReadOnly Variables As Dictionary(Of String, Object)
@@ -35,7 +35,7 @@ Public Class TSqlBatch
     ''' <summary>Runs the batch; the first failing statement throws and ends it.</summary>
     Public Sub Run(ByVal Text As String)
         For Each oMatch As Match In TokenPattern.Matches(Text)
-            If Not oMatch.Value.StartsWith("--") AndAlso Not oMatch.Value.StartsWith("/*") Then Tokens.Add(oMatch.Value)
+            If Not oMatch.Value.StartsWith("--") Then Tokens.Add(oMatch.Value)
         Next
         Position = 0
         Do While Position < Tokens.Count
@@ -153,14 +153,12 @@ Public Class TSqlBatch
         End Using
     End Sub
 
-    ''' <summary>The tokens from Start to before EndAt as SQLite text: variables lower-cased, dbo. dropped, N'' made ''.</summary>
+    ''' <summary>The tokens from Start to before EndAt as SQLite text: variables lower-cased, dbo. dropped.</summary>
     Private Function SqlText(ByVal Start As Integer, ByVal EndAt As Integer) As String
         Dim oSql As New StringBuilder
         For i As Integer = Start To EndAt - 1
             If Word(i) = "dbo" AndAlso Word(i + 1) = "." Then
                 i += 1
-            ElseIf Tokens(i).StartsWith("N'") Then
-                oSql.Append(Tokens(i).Substring(1)).Append(" ")
             Else
                 oSql.Append(If(Tokens(i).StartsWith("@"), Word(i), Tokens(i))).Append(" ")
             End If
