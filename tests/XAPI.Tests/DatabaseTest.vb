@@ -15,12 +15,14 @@ Public MustInherit Class DatabaseTest
 
     Protected Const PngBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAQAAAAECAIAAAAmkwkpAAAAEElEQVR4nGM4IScHRwzEcQCxYxBBO0tjggAAAABJRU5ErkJggg=="
     Protected ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "xapi-" & Guid.NewGuid.ToString("N"))
+    Protected ReadOnly ScanPath As String = Path.Combine(Folder, "scan")
     Protected MessageOut As String
+    Private ReadOnly DatabaseFile As String = Path.Combine(Folder, "clinic.db")
     Private ReadOnly Server As SqlServerStandIn.StandInServer
 
     Protected Sub New()
         Directory.CreateDirectory(Folder)
-        Server = New SqlServerStandIn.StandInServer(0, Path.Combine(Folder, "clinic.db"))
+        Server = New SqlServerStandIn.StandInServer(0, DatabaseFile)
         Server.RunScript(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema.sql")))
         Server.Start()
         swglobals.gDBConnection1 = "Data Source=127.0.0.1," & Server.Port.ToString & ";User ID=test;Password=test;Initial Catalog=clinic;Encrypt=false;Pooling=false"
@@ -45,9 +47,14 @@ Public MustInherit Class DatabaseTest
         Return PatientId
     End Function
 
+    ''' <summary>Sets the clinic's scan path, under the test's folder.</summary>
+    Protected Sub SetScanPath()
+        Execute("insert into system_settings values ('" & ScanPath & "')")
+    End Sub
+
     ''' <summary>Puts the clinic's lookup rows in, straight into the database file.</summary>
     Protected Sub Execute(ByVal Sql As String)
-        Using oConnection As New SqliteConnection("Data Source=" & Path.Combine(Folder, "clinic.db") & ";Version=3"), oCommand As New SqliteCommand(Sql, oConnection)
+        Using oConnection As New SqliteConnection("Data Source=" & DatabaseFile & ";Version=3"), oCommand As New SqliteCommand(Sql, oConnection)
             oConnection.Open()
             oCommand.ExecuteNonQuery()
         End Using
@@ -56,7 +63,7 @@ Public MustInherit Class DatabaseTest
     ''' <summary>Each row read back from the database file, its values joined by "|", null as "null".</summary>
     Protected Function Rows(ByVal Sql As String) As List(Of String)
         Dim oRows As New List(Of String)
-        Using oConnection As New SqliteConnection("Data Source=" & Path.Combine(Folder, "clinic.db") & ";Version=3"), oCommand As New SqliteCommand(Sql, oConnection)
+        Using oConnection As New SqliteConnection("Data Source=" & DatabaseFile & ";Version=3"), oCommand As New SqliteCommand(Sql, oConnection)
             oConnection.Open()
             Using oReader As SqliteDataReader = oCommand.ExecuteReader()
                 Do While oReader.Read()

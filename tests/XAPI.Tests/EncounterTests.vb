@@ -55,14 +55,14 @@ Public Class EncounterTests
 
     <Fact>
     Public Sub BodyImageIsSavedUnderTheScanPath()
-        Execute("insert into system_settings values ('" & IO.Path.Combine(Folder, "scan") & "')")
+        SetScanPath()
         Dim DTO As SubmitDataDTO = Intake()
         DTO.BodyImageBase64String = PngBase64
 
         Import(DTO)
 
         Dim sPath As String = Rows("select image_path from patient_images where description = 'Compalaints Image' and patient_id = 1")(0)
-        Assert.StartsWith(IO.Path.Combine(Folder, "scan") & "\1\ComplaintsImage_", sPath)
+        Assert.StartsWith(ScanPath & "\1\ComplaintsImage_", sPath)
         Assert.Equal(4, Drawing.Image.FromFile(sPath).Height)
     End Sub
 
@@ -80,7 +80,7 @@ Public Class EncounterTests
 
     <Fact>
     Public Sub BodyImageThatIsNoImageLeavesItsErrorAndTheImportGoesOn()
-        Execute("insert into system_settings values ('" & IO.Path.Combine(Folder, "scan") & "')")
+        SetScanPath()
         Dim DTO As SubmitDataDTO = Intake()
         DTO.BodyImageBase64String = "bm90IGFuIGltYWdl"
         DTO.CustomQuestions = New CustomQuestions With {.QText1 = "Referred by?", .QAnswer1 = "A friend"}

@@ -83,7 +83,7 @@ Public Class IncidentTests
 
     <Fact>
     Public Sub InsuranceSetsThePopUpTextAndSavesTheCards()
-        Execute("insert into system_settings values ('" & IO.Path.Combine(Folder, "scan") & "')")
+        SetScanPath()
         Dim DTO As SubmitDataDTO = Intake()
         DTO.Insurance = New PatientWebService.Insurance With {.InsuranceName = "Acme", .PolicyNumber = "A-1", .FrontImageBase64String = PngBase64, .BackImageBase64String = PngBase64}
 
