@@ -177,12 +177,13 @@ Public Class Cases
         Dim DTable As SqlDataReader = Nothing
         ' The steps below are joined into one batch because T-SQL variables last only for the
         ' batch that declares them.
-        strSQL = "declare @nCaseId int, @nProviderId int "
+        strSQL = "declare @nCaseId int, @nProviderId int begin tran "
         ' The provider is always the main provider from swglobals, whatever the caller's
         ' provider_id holds.
         strSQL = strSQL & "select @nproviderId = " & swglobals.gMainProviderId.ToString
         ' Case numbers count across the whole cases table, not per patient.
-        strSQL = strSQL & " select @nCaseId = max(case_id) from cases "
+        ' The lock is held until commit, so a second import waits here rather than taking the same number.
+        strSQL = strSQL & " select @nCaseId = max(case_id) from cases with (updlock, holdlock) "
         ' On an empty table MAX returns NULL, so this makes the first case number 1.
         strSQL = strSQL & "if @nCaseId is null select @nCaseId = 0 "
         ' Example: if the highest existing case_id is 41, the new case gets 42.
@@ -191,14 +192,11 @@ Public Class Cases
         ' create_dt is worked out inside SQL by dbo.offsetdate using the global time offset. Only
         ' PatientId is taken from the caller; the other values are fixed for imported cases.
         strSQL = strSQL & PatientId.ToString & ",@nCaseId, -5, 1,@nProviderId,1,dbo.offsetdate(" & swglobals.gTimeOffset.ToString & "), 'Imported Case')"
+        ' The batch hands back the number it inserted, whatever other clients insert meanwhile.
+        strSQL = strSQL & " commit tran select @nCaseId cmax"
         Try
-            dbHelper.ExecuteNonQuery(globals.swglobals.gDBConnection5, CommandType.Text, strSQL)
-            ' The returned number comes from this separate query. It is the highest case_id at the
-            ' moment it runs, not a value handed back by the insert batch.
-            strSQL = "select max(case_id) cmax from cases"
             DTable = dbHelper.ExecuteReader(globals.swglobals.gDBConnection5, CommandType.Text, strSQL)
-            ' The result of Read is not checked. This relies on the row just inserted, so MAX
-            ' always yields one row.
+            ' The result of Read is not checked: the batch's last select always yields one row.
             DTable.Read()
             CaseId = swglobals.intNullToEmpty(DTable.Item("cmax"))
             DTable.Close()

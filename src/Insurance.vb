@@ -74,13 +74,13 @@ Public Class Insurance
         Dim sSql As String
 
         sSql = "declare @nMaxId  int, @nSeqNo int "
-        sSql = sSql & " select @nMaxId = max(image_id), @nSeqNo = max(sequence_no) from patient_images "
+        sSql = sSql & " begin tran select @nMaxId = max(image_id), @nSeqNo = max(sequence_no) from patient_images with (updlock, holdlock) "
         sSql = sSql & " if @nMaxId is null select @nMaxId = 0 if @nSeqNo is null select @nSeqNo = 0 "
         sSql = sSql & " select @nMaxId = @nMAxId + 1 select @nSeqNo = @nSeqNo + 1 "
         sSql = sSql & " insert into patient_images (patient_id, image_id, image_type_id, image_path, image_dt, row_version, sequence_no, description, display_on_summary) values ("
         sSql = sSql & PatientId.ToString & ", @nMaxId, 1, "
         sSql = sSql & "'" & Replace(ImageFile, "'", "''") & "', dbo.offsetdate(" & melralin.solutions.globals.swglobals.gTimeOffset.ToString & "), 1, @nSeqNo, "
-        sSql = sSql & "'" & Replace(ImageDesc, "'", "''") & "','Y')"
+        sSql = sSql & "'" & Replace(ImageDesc, "'", "''") & "','Y') commit tran"
         melralin.solutions.swdbhelper.dbHelper.ExecuteNonQuery(melralin.solutions.globals.swglobals.gDBConnection1, CommandType.Text, sSql)
     End Sub
 

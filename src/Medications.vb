@@ -89,11 +89,11 @@ Public Class Medications
         sSql = sSql & " select @sMedication = medication from medications where medications_id = " & nMedicationId.ToString
         sSql = sSql & " if @sMedication is not null "
         sSql = sSql & " begin "
-        sSql = sSql & " select @nId = max(medications_id) from patient_medications "
+        sSql = sSql & " begin tran select @nId = max(medications_id) from patient_medications with (updlock, holdlock) "
         sSql = sSql & " if @nId is null select @nId = 1 else select @nId = @nId + 1"
         sSql = sSql & " insert into patient_medications (patient_id, medications_id, medication, status,create_dt) values ( "
         sSql = sSql & PatientId.ToString & ", @nId, @sMedication, 'Active',getdate()) "
-        sSql = sSql & " end "
+        sSql = sSql & " commit tran end "
         melralin.solutions.swdbhelper.dbHelper.ExecuteNonQuery(melralin.solutions.globals.swglobals.gDBConnection5, CommandType.Text, sSql)
     End Sub
 

@@ -136,8 +136,8 @@ Public Class Patient
         End If
 
         If PatientId <= 0 Then
-            strSql = "declare @nPatientId int "
-            strSql &= "select @nPatientId = max(patient_id) from patient "
+            strSql = "declare @nPatientId int begin tran "
+            strSql &= "select @nPatientId = max(patient_id) from patient with (updlock, holdlock) "
             strSql &= "if @nPatientId is null select @nPatientId = 0 "
             strSql &= "select @nPatientId = @nPatientId + 1 "
             strSql &= " insert into patient(patient_id,title,first_name,last_name,middle_initial, address_1, address_2,city,state,"
@@ -163,10 +163,9 @@ Public Class Patient
             strSql &= "1,"
             strSql &= strMobileProviderId
             strSql &= ",dbo.offsetdate(" & swglobals.gTimeOffset.ToString & "))  "
+            ' get the new patient ID from the batch that inserted it
+            strSql &= "commit tran select @nPatientId pmax"
             Try
-                swdbhelper.dbHelper.ExecuteNonQuery(swglobals.gDBConnection5, CommandType.Text, strSql)
-                ' get the new patient ID
-                strSql = "select max(patient_id) pmax from patient"
                 rdr = swdbhelper.dbHelper.ExecuteReader(swglobals.gDBConnection5, CommandType.Text, strSql)
                 rdr.Read()
                 PatientId = swglobals.intNullToEmpty(rdr("pmax"))

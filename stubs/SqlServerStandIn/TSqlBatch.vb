@@ -1,6 +1,7 @@
 ' Stand-in for SQL Server: runs one T-SQL batch against SQLite. It does T-SQL's batch control flow
 ' (declare, select @v = ..., if/else, begin/end) itself and hands each statement to SQLite, with
-' the batch's variables bound as parameters.
+' the batch's variables bound as parameters. The server runs one batch at a time, so begin tran,
+' commit tran and table hints such as with (updlock, holdlock) ask for nothing more and are passed over.
 Imports System.Text.RegularExpressions
 
 ''' <summary>One result of a batch: a result set (Columns set) or a count of rows changed.</summary>
@@ -13,7 +14,7 @@ End Class
 Public Class TSqlBatch
 
     Private Shared ReadOnly TokenPattern As New Regex("--[^\r\n]*|'(?:[^']|'')*'|@\w+|[A-Za-z_]\w*|\d+(?:\.\d+)?|<>|!=|<=|>=|\S")
-    Private Shared ReadOnly StatementWords As New HashSet(Of String) From {"select", "insert", "update", "declare", "if", "else", "begin", "end", "create"}
+    Private Shared ReadOnly StatementWords As New HashSet(Of String) From {"select", "insert", "update", "declare", "if", "else", "begin", "end", "create", "commit"}
 
     Private ReadOnly Database As SqliteConnection
     Private ReadOnly Variables As Dictionary(Of String, Object)
@@ -65,8 +66,15 @@ Public Class TSqlBatch
     Private Sub Statement(ByVal Skip As Boolean)
         Dim nEnd As Integer
         Select Case Word(Position)
+            Case "commit"
+                Position += 1
+                If Word(Position).StartsWith("tran") Then Position += 1
             Case "begin"
                 Position += 1
+                If Word(Position).StartsWith("tran") Then
+                    Position += 1
+                    Return
+                End If
                 Do Until Word(Position) = "end"
                     If Position >= Tokens.Count Then Throw New InvalidOperationException("Incorrect syntax: BEGIN without END.")
                     Statement(Skip)
@@ -153,12 +161,16 @@ Public Class TSqlBatch
         End Using
     End Sub
 
-    ''' <summary>The tokens from Start to before EndAt as SQLite text: variables lower-cased, dbo. dropped.</summary>
+    ''' <summary>The tokens from Start to before EndAt as SQLite text: variables lower-cased, dbo. and table hints dropped.</summary>
     Private Function SqlText(ByVal Start As Integer, ByVal EndAt As Integer) As String
         Dim oSql As New StringBuilder
         For i As Integer = Start To EndAt - 1
             If Word(i) = "dbo" AndAlso Word(i + 1) = "." Then
                 i += 1
+            ElseIf Word(i) = "with" AndAlso Word(i + 1) = "(" Then
+                Do Until Tokens(i) = ")"
+                    i += 1
+                Loop
             Else
                 oSql.Append(If(Tokens(i).StartsWith("@"), Word(i), Tokens(i))).Append(" ")
             End If
