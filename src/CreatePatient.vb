@@ -230,9 +230,9 @@ Public Class CreatePatient
             End If
         End If
 
-        ' Only PatientId goes back to the caller. The caller's CaseId keeps its input value even
-        ' when a case was created above.
+        ' Both ids go back to the caller, the new ones where a patient or case was created above.
         PatientId = _PatientId
+        CaseId = _CaseId
 
         Return True
 

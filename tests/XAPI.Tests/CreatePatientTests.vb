@@ -8,8 +8,10 @@ Public Class CreatePatientTests
     Public Sub NewPatientGetsPatientCaseVisitAndAuditRows()
         Dim DTO As SubmitDataDTO = Intake()
         DTO.Demographics.Gender = "Male"
+        Dim nCaseId As Integer
 
-        Assert.Equal(1, Import(DTO))
+        Assert.Equal(1, Import(DTO, 0, nCaseId))
+        Assert.Equal(1, nCaseId)
 
         Assert.Equal({"1|Mr.|Jane|Doe|Male|1980-05-01|3"}, Rows("select patient_id, title, first_name, last_name, sex, date(date_of_birth), sms_provider_id from patient"))
         Assert.Equal({"1|1|Imported Case"}, Rows("select patient_id, case_id, case_description from cases"))

@@ -41,8 +41,8 @@ Public MustInherit Class DatabaseTest
             .HomePhone = "555-0100", .MobilePhone = "555-0101", .MobileProvider = "3", .City = "Springfield"}}
     End Function
 
-    ''' <summary>Calls CreatePatient as the web service does, expects True, and gives back the PatientId.</summary>
-    Protected Function Import(ByVal DTO As SubmitDataDTO, Optional ByVal PatientId As Integer = 0, Optional ByVal CaseId As Integer = 0, Optional ByVal ImportDemographics As Boolean = False) As Integer
+    ''' <summary>Calls CreatePatient as the web service does, expects True, and gives back the PatientId (and the CaseId in CaseId).</summary>
+    Protected Function Import(ByVal DTO As SubmitDataDTO, Optional ByVal PatientId As Integer = 0, Optional ByRef CaseId As Integer = 0, Optional ByVal ImportDemographics As Boolean = False) As Integer
         Assert.True(New XAPI.CreatePatient().CreatePatient(PatientId, CaseId, DTO, MessageOut, ImportDemographics), MessageOut)
         Return PatientId
     End Function
