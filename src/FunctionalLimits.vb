@@ -33,9 +33,9 @@ Public Class FunctionalLimits
                 Else
                     'parse answer(s)
                     aArray = Item.Split(xDelimitChar, System.StringSplitOptions.RemoveEmptyEntries)
-                    ' The third piece is the one stored. An item with fewer than three pieces
-                    ' throws IndexOutOfRangeException out of this method.
-                    Dim FunctionalID As String = aArray(2)
+                    ' The first piece, the item id, is the one stored. An empty item throws
+                    ' IndexOutOfRangeException out of this method.
+                    Dim FunctionalID As String = aArray(0)
                     InsertFunctional(PatientId, VisitId, FunctionalID)
                 End If
             Next

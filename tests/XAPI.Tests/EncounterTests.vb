@@ -93,14 +93,14 @@ Public Class EncounterTests
     End Sub
 
     <Fact>
-    Public Sub FunctionalLimitsTakeTheThirdPiece()
-        ' "-1" and "null" are skipped.
+    Public Sub FunctionalLimitsTakeTheItemId()
+        ' Each id is item id__answer id__onset date; "-1" and "null" are skipped.
         Dim DTO As SubmitDataDTO = Intake()
-        DTO.FunctionalLimitations = New FunctionalLimitations With {.FunctionalIDs = New List(Of String) From {"-1", "null", "3__1__12"}}
+        DTO.FunctionalLimitations = New FunctionalLimitations With {.FunctionalIDs = New List(Of String) From {"-1", "null", "3__1__2026-12-01"}}
 
         Import(DTO)
 
-        Assert.Equal({"1|12"}, Rows("select visit_id, functional_item_id from phys_exam_function_limits"))
+        Assert.Equal({"1|3"}, Rows("select visit_id, functional_item_id from phys_exam_function_limits"))
     End Sub
 
     <Fact>
