@@ -75,6 +75,8 @@ Public Class NeckDisability
         Dim sSql As String = ""
         Dim sWFItem As String = ""
 
+        ' An answer with no statement has no score, and is skipped like one whose score is no number.
+        If String.IsNullOrEmpty(NeckStmt) Then Exit Sub
         If NeckStmt.EndsWith("10") Then
             sScore = "10"
         Else

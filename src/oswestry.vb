@@ -73,7 +73,9 @@ Public Class Oswestry
         tryVal = ""
 
         ' The score comes from the statement's trailing number. "10" is checked first because
-        ' taking only the last character would read it as "0".
+        ' taking only the last character would read it as "0". An answer with no statement has no
+        ' score and is skipped.
+        If String.IsNullOrEmpty(NeckStmt) Then Exit Sub
         If NeckStmt.EndsWith("10") Then
             value = "10"
         Else

@@ -6,25 +6,26 @@ Public Class EncounterTests
 
     <Fact>
     Public Sub OswestryScoresAreOneBelowTheStatementNumber()
-        ' A statement ending "10" scores 9, not -1 from its last digit.
+        ' A statement ending "10" scores 9, not -1 from its last digit; an answer with no statement is skipped.
         Dim DTO As SubmitDataDTO = Intake()
         DTO.Oswestry = New PatientWebService.Oswestry With {.oswestry_1_text = "I can tolerate the pain", .oswestry_1_stmt = "oswestry_1_stmt3",
+                                          .oswestry_2_text = "I can look after myself", .oswestry_2_stmt = "",
                                           .oswestry_10_text = "My pain is severe", .oswestry_10_stmt = "oswestry_10_stmt10"}
 
         Import(DTO)
 
-        Assert.Equal({"1|I can tolerate the pain|2|My pain is severe|9"}, Rows("select visit_id, oswestry_1_stmt, oswestry_1_score, oswestry_10_stmt, oswestry_10_score from daily_living"))
+        Assert.Equal({"1|I can tolerate the pain|2|null|My pain is severe|9"}, Rows("select visit_id, oswestry_1_stmt, oswestry_1_score, oswestry_2_stmt, oswestry_10_stmt, oswestry_10_score from daily_living"))
         Assert.Equal({"120", "129"}, Rows("select wf_item_id from visit_screens order by wf_item_id"))
     End Sub
 
     <Fact>
     Public Sub NeckDisabilityScoresAndScreens()
         Dim DTO As SubmitDataDTO = Intake()
-        DTO.NeckDisability = New PatientWebService.NeckDisability With {.neck_2_text = "Mild pain", .neck_2_stmt = "neck_2_stmt2"}
+        DTO.NeckDisability = New PatientWebService.NeckDisability With {.neck_1_text = "No pain", .neck_2_text = "Mild pain", .neck_2_stmt = "neck_2_stmt2"}
 
         Import(DTO)
 
-        Assert.Equal({"1|Mild pain|1"}, Rows("select visit_id, neck_2_stmt, neck_2_score from daily_living"))
+        Assert.Equal({"1|null|Mild pain|1"}, Rows("select visit_id, neck_1_stmt, neck_2_stmt, neck_2_score from daily_living"))
         Assert.Equal({"131"}, Rows("select wf_item_id from visit_screens"))
     End Sub
 
