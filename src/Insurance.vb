@@ -36,6 +36,7 @@ Public Class Insurance
                 sImageDirectory = Me.CreateDirectory(sScanPath, PatientId.ToString)
                 sImageFile = sImageDirectory & "InsuranceFront_" & Format(Now, "yyyy_MM_dd_hh_mm_ss_tt") & ".jpg"
                 bmp.Save(sImageFile)
+                bmp.Dispose()
                 SaveImageToDB(PatientId, sImageFile, "Insurance Card Front")
             End If
             If Insurance.BackImageBase64String <> "" Then
@@ -43,6 +44,7 @@ Public Class Insurance
                 sImageDirectory = Me.CreateDirectory(sScanPath, PatientId.ToString)
                 sImageFile = sImageDirectory & "InsuranceBack_" & Format(Now, "yyyy_MM_dd_hh_mm_ss_tt") & ".jpg"
                 bmp.Save(sImageFile)
+                bmp.Dispose()
                 SaveImageToDB(PatientId, sImageFile, "Insurance Card Back")
             End If
         End If

@@ -35,6 +35,7 @@ Public Class InsertComplaintsImage
                     ' the same name.
                     imageFile = CreateDirectory(sPath, PatientId.ToString) + "ComplaintsImage_" + Format(Now, "yyyy_MM_dd_hh_mm_ss_tt") + ".jpg"
                     bodyImage.Save(imageFile)
+                    bodyImage.Dispose()
                     'WRITE TO DB
                     SaveImageToDB(PatientId, imageFile, "Compalaints Image")
                 End If
