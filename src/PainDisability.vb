@@ -102,7 +102,7 @@ Public Class PainDisability
     End Function
 
     Private Sub InsertPainDisability(ByVal PatientId As Integer, ByVal VisitId As Integer, ByVal QuestionNo As Integer, ByVal Score As String)
-        Dim tryVal As String = ""
+        Dim sWFItem As String = ""
         Dim InsertStmt As String
         Dim QueryStmt As String
 
@@ -134,24 +134,24 @@ Public Class PainDisability
         ' Questions share screens in groups of three, and each group's item id is three above the
         ' last. Questions 1–3 mark 140, 4–6 mark 143, and so on up to 13–15, which mark 152.
         If QuestionNo >= 1 And QuestionNo <= 3 Then
-            tryVal = "140"
+            sWFItem = "140"
         ElseIf QuestionNo >= 4 And QuestionNo <= 6 Then
-            tryVal = "143"
+            sWFItem = "143"
         ElseIf QuestionNo >= 7 And QuestionNo <= 9 Then
-            tryVal = "146"
+            sWFItem = "146"
         ElseIf QuestionNo >= 10 And QuestionNo <= 12 Then
-            tryVal = "149"
+            sWFItem = "149"
         ElseIf QuestionNo >= 13 And QuestionNo <= 15 Then
-            tryVal = "152"
+            sWFItem = "152"
         End If
 
 
         ' The guard means re-saving a visit never duplicates a visit_screens row. It runs only
         ' after the answer statement returns, so a screen is marked only once its answer has been
         ' written.
-        QueryStmt = "if not exists(select * from visit_screens where visit_id = " + VisitId.ToString + " and wf_item_id = " + tryVal + ")"
+        QueryStmt = "if not exists(select * from visit_screens where visit_id = " + VisitId.ToString + " and wf_item_id = " + sWFItem + ")"
         QueryStmt += " begin "
-        QueryStmt += " insert into visit_screens(visit_id,wf_item_id,create_dt) values (" + VisitId.ToString + "," + tryVal + ",getdate())"
+        QueryStmt += " insert into visit_screens(visit_id,wf_item_id,create_dt) values (" + VisitId.ToString + "," + sWFItem + ",getdate())"
         QueryStmt += " end"
 
         melralin.solutions.swdbhelper.dbHelper.ExecuteNonQuery(melralin.solutions.globals.swglobals.gDBConnection5, CommandType.Text, QueryStmt)

@@ -68,9 +68,9 @@ Public Class Oswestry
         Dim InsertStmt As String
         Dim value As String = ""
         Dim response As Integer
-        Dim tryVal As String
+        Dim sWFItem As String
         Dim QueryStmt As String
-        tryVal = ""
+        sWFItem = ""
 
         ' The score comes from the statement's trailing number. "10" is checked first because
         ' taking only the last character would read it as "0". An answer with no statement has no
@@ -115,32 +115,32 @@ Public Class Oswestry
         ' Each question has its own screen item, numbered 119 plus the question number, so
         ' question 4 marks 123.
         If QuestionNo = 1 Then
-            tryVal = "120"
+            sWFItem = "120"
         ElseIf QuestionNo = 2 Then
-            tryVal = "121"
+            sWFItem = "121"
         ElseIf QuestionNo = 3 Then
-            tryVal = "122"
+            sWFItem = "122"
         ElseIf QuestionNo = 4 Then
-            tryVal = "123"
+            sWFItem = "123"
         ElseIf QuestionNo = 5 Then
-            tryVal = "124"
+            sWFItem = "124"
         ElseIf QuestionNo = 6 Then
-            tryVal = "125"
+            sWFItem = "125"
         ElseIf QuestionNo = 7 Then
-            tryVal = "126"
+            sWFItem = "126"
         ElseIf QuestionNo = 8 Then
-            tryVal = "127"
+            sWFItem = "127"
         ElseIf QuestionNo = 9 Then
-            tryVal = "128"
+            sWFItem = "128"
         ElseIf QuestionNo = 10 Then
-            tryVal = "129"
+            sWFItem = "129"
         End If
 
         ' The not-exists guard keeps repeated saves from adding a second visit_screens row for the
         ' same visit and screen. It runs only after the answer statement returns.
-        QueryStmt = "if not exists(select * from visit_screens where visit_id = " + VisitId.ToString + " and wf_item_id = " + tryVal + ")"
+        QueryStmt = "if not exists(select * from visit_screens where visit_id = " + VisitId.ToString + " and wf_item_id = " + sWFItem + ")"
         QueryStmt += " begin "
-        QueryStmt += " insert into visit_screens(visit_id,wf_item_id,create_dt) values (" + VisitId.ToString + "," + tryVal + ",getdate())"
+        QueryStmt += " insert into visit_screens(visit_id,wf_item_id,create_dt) values (" + VisitId.ToString + "," + sWFItem + ",getdate())"
         QueryStmt += " end"
         melralin.solutions.swdbhelper.dbHelper.ExecuteNonQuery(melralin.solutions.globals.swglobals.gDBConnection5, CommandType.Text, QueryStmt)
 
