@@ -64,7 +64,7 @@ Public Class Oswestry
         Return True
     End Function
 
-    Private Sub InsertOswestry(ByVal PatientId As Integer, ByVal VisitId As Integer, ByVal QuestionNo As Integer, ByVal NeckText As String, ByVal NeckStmt As String)
+    Private Sub InsertOswestry(ByVal PatientId As Integer, ByVal VisitId As Integer, ByVal QuestionNo As Integer, ByVal OswestryText As String, ByVal OswestryStmt As String)
         Dim InsertStmt As String
         Dim value As String = ""
         Dim response As Integer
@@ -75,11 +75,11 @@ Public Class Oswestry
         ' The score comes from the statement's trailing number. "10" is checked first because
         ' taking only the last character would read it as "0". An answer with no statement has no
         ' score and is skipped.
-        If String.IsNullOrEmpty(NeckStmt) Then Exit Sub
-        If NeckStmt.EndsWith("10") Then
+        If String.IsNullOrEmpty(OswestryStmt) Then Exit Sub
+        If OswestryStmt.EndsWith("10") Then
             value = "10"
         Else
-            value = NeckStmt.Substring(NeckStmt.Length - 1, 1)
+            value = OswestryStmt.Substring(OswestryStmt.Length - 1, 1)
         End If
 
 
@@ -93,7 +93,7 @@ Public Class Oswestry
 
         ' Single quotes are doubled because both values are embedded as SQL string literals. The
         ' integer ids are concatenated directly.
-        Dim safeText As String = If(NeckText, "").Replace("'", "''")
+        Dim safeText As String = If(OswestryText, "").Replace("'", "''")
         Dim safeValue As String = "'" + value.Replace("'", "''") + "'"
 
         ' There is one daily_living row per visit. The first answer creates it, and later answers
