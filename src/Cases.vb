@@ -174,7 +174,7 @@ Public Class Cases
     ''' </summary>
     Public Function CreateCase(ByVal PatientId As Integer, ByRef CaseId As Integer, ByRef MessageOut As String) As Boolean
         Dim strSQL As String
-        Dim DTable As SqlDataReader = Nothing
+        Dim rdr As SqlDataReader = Nothing
         ' The steps below are joined into one batch because T-SQL variables last only for the
         ' batch that declares them.
         strSQL = "declare @nCaseId int, @nProviderId int begin tran "
@@ -195,11 +195,11 @@ Public Class Cases
         ' The batch hands back the number it inserted, whatever other clients insert meanwhile.
         strSQL = strSQL & " commit tran select @nCaseId cmax"
         Try
-            DTable = dbHelper.ExecuteReader(globals.swglobals.gDBConnection5, CommandType.Text, strSQL)
+            rdr = dbHelper.ExecuteReader(globals.swglobals.gDBConnection5, CommandType.Text, strSQL)
             ' The result of Read is not checked: the batch's last select always yields one row.
-            DTable.Read()
-            CaseId = swglobals.intNullToEmpty(DTable.Item("cmax"))
-            DTable.Close()
+            rdr.Read()
+            CaseId = swglobals.intNullToEmpty(rdr.Item("cmax"))
+            rdr.Close()
             ' Runs only after the insert and the read-back have both succeeded. If it throws, the
             ' method still returns False even though the case row already exists.
             globals.swglobals.AuditInsert(202, PatientId, 0, 0, "Create case from external source", "", "cases", "case_id", "C")
