@@ -12,7 +12,7 @@ Public Class InsertComplaintsImage
     ''' import goes on.
     ''' </summary>
     Public Function CreateComplaintsImage(ByVal PatientId As Integer, _
-                                          ByVal BodyIamge As String, _
+                                          ByVal BodyImageBase64String As String, _
                                           ByRef MessageOut As String) As Boolean
 
         Dim sPath As String = ""
@@ -28,8 +28,8 @@ Public Class InsertComplaintsImage
             'CONVERT TO IMAGE AND WRITE TO DISK
             'Build File name
             If sPath <> "" Then
-                If Not BodyIamge = "" Then
-                    bodyImage = Base64ToImage(BodyIamge)
+                If Not BodyImageBase64String = "" Then
+                    bodyImage = Base64ToImage(BodyImageBase64String)
                     ' Builds <scan_path>\<PatientId>\ComplaintsImage_<timestamp>.jpg, with a
                     ' 12-hour clock plus AM/PM. Two images for one patient in the same second get
                     ' the same name.
