@@ -176,7 +176,7 @@ Public Class PatientComplaints
         Dim sRes As String = ""
         Dim location As String = ""
         Dim sSQL As String = "select default_location from image_areas where image_areas_id = " & SqlText(Id)
-        Dim rs As SqlClient.SqlDataReader = melralin.solutions.swdbhelper.dbHelper.ExecuteReader(Global.melralin.solutions.globals.swglobals.gDBConnection5, CommandType.Text, sSQL)
+        Dim rs As SqlClient.SqlDataReader = melralin.solutions.swdbhelper.dbHelper.ExecuteReader(swglobals.gDBConnection5, CommandType.Text, sSQL)
         If rs.Read() Then
             location = swglobals.sNullToEmpty(rs("default_location"))
         End If
