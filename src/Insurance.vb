@@ -56,11 +56,9 @@ Public Class Insurance
 
         Dim bytes As Byte() = Convert.FromBase64String(base64String)
         Dim memstream As New IO.MemoryStream(bytes, 0, bytes.Length)
-        Dim result As System.Drawing.Image
         memstream.Write(bytes, 0, bytes.Length)
-        result = Drawing.Image.FromStream(memstream, True)
 
-        Return result
+        Return Drawing.Image.FromStream(memstream, True)
     End Function
 
     Private Function CreateDirectory(ByVal Path As String, ByVal DirectoryToCreate As String) As String

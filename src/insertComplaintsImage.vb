@@ -57,15 +57,13 @@ Public Class InsertComplaintsImage
 
         Dim imageBytes As Byte()
         Dim ms As MemoryStream
-        Dim img As System.Drawing.Image
 
         imageBytes = Convert.FromBase64String(base64String)
         ms = New MemoryStream(imageBytes, 0, imageBytes.Length)
         ms.Write(imageBytes, 0, imageBytes.Length)
 
         ' The stream is not disposed because GDI+ needs it open for as long as the image is used.
-        img = Image.FromStream(ms, True)
-        Base64ToImage = img
+        Return Image.FromStream(ms, True)
 
     End Function
 
